@@ -13,6 +13,12 @@ Public Class LogsEngine
 
     Private prvFileStream As IO.StreamWriter
 
+    ''' <summary>Named levels on LogMessage's scale.</summary>
+    Public Enum ELogLevel
+        Warning = 4
+        Diagnostic = 6
+    End Enum
+
     Private Sub New()
         prvTypes = New List(Of String)
         prvTypes.Add("Critical Error")

@@ -428,7 +428,7 @@ nextCat3:
         End If
     End Sub
 
-    Private Sub Class_Terminate()
+    Friend Sub Class_Terminate()
         LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Diagnostic, "ENGINE", "Addin is stopping")
         LogsEngine.GetInstance.StopLogEngine()
     End Sub 'Class_Terminate
@@ -560,6 +560,7 @@ nextCat3:
             ' Only the first selected item is handled, even when several are selected.
             If oAp.ActiveExplorer.Selection.Count = 0 Then
                 LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Warning, procName, "Active explorer " + oAp.ActiveExplorer.Caption + " has no selected items")
+                MsgBox(My.Resources.strings.error_selected_item, vbCritical, My.Resources.strings.error_title)
                 Exit Sub
             End If
 

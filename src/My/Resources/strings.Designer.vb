@@ -140,5 +140,68 @@ Namespace My.Resources
                 Return ResourceManager.GetString("error_cmd_save_click", resourceCulture)
             End Get
         End Property
+        
+        '<summary>
+        '  Looks up a localized string similar to Error.
+        '</summary>
+        Friend Shared ReadOnly Property error_title() As String
+            Get
+                Return ResourceManager.GetString("error_title", resourceCulture)
+            End Get
+        End Property
+        
+        '<summary>
+        '  Looks up a localized string similar to Save path is not defined for button .
+        '</summary>
+        Friend Shared ReadOnly Property error_save_path_not_defined() As String
+            Get
+                Return ResourceManager.GetString("error_save_path_not_defined", resourceCulture)
+            End Get
+        End Property
+        
+        '<summary>
+        '  Looks up a localized string similar to Failed to create the save directory for button .
+        '</summary>
+        Friend Shared ReadOnly Property error_failed_to_create_directory() As String
+            Get
+                Return ResourceManager.GetString("error_failed_to_create_directory", resourceCulture)
+            End Get
+        End Property
+        
+        '<summary>
+        '  Looks up a localized string similar to Failed to save the mail to GALTAFEN!.
+        '</summary>
+        Friend Shared ReadOnly Property error_failed_to_save_galtafen() As String
+            Get
+                Return ResourceManager.GetString("error_failed_to_save_galtafen", resourceCulture)
+            End Get
+        End Property
+        
+        '<summary>
+        '  Looks up a localized string similar to Reason: the button is missing from the configuration..
+        '</summary>
+        Friend Shared ReadOnly Property error_reason_missing_from_config() As String
+            Get
+                Return ResourceManager.GetString("error_reason_missing_from_config", resourceCulture)
+            End Get
+        End Property
+        
+        '<summary>
+        '  Looks up a localized string similar to Failed to save the selected item!.
+        '</summary>
+        Friend Shared ReadOnly Property error_selected_item() As String
+            Get
+                Return ResourceManager.GetString("error_selected_item", resourceCulture)
+            End Get
+        End Property
+        
+        '<summary>
+        '  Looks up a localized string similar to Failed to save the mail to a file!.
+        '</summary>
+        Friend Shared ReadOnly Property error_save_email() As String
+            Get
+                Return ResourceManager.GetString("error_save_email", resourceCulture)
+            End Get
+        End Property
     End Class
 End Namespace
