@@ -124,31 +124,12 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Categories
-        Implements IEnumerable
-
-        Private prvList As New List(Of Category)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return prvList.Count
-            End Get
-        End Property
-
-        ''' <summary>One-based, as in Outlook.</summary>
-        Default Public ReadOnly Property Item(Index As Object) As Category
-            Get
-                Return prvList(CInt(Index) - 1)
-            End Get
-        End Property
+        Inherits OneBasedList(Of Category)
 
         Public Function Add(Name As String) As Category
             Dim myCategory As New Category(Name)
-            prvList.Add(myCategory)
+            ItemList.Add(myCategory)
             Return myCategory
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return prvList.GetEnumerator
         End Function
     End Class
 
@@ -378,30 +359,12 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Recipients
-        Implements IEnumerable
-
-        Private prvList As New List(Of Recipient)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return prvList.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Object) As Recipient
-            Get
-                Return prvList(CInt(Index) - 1)
-            End Get
-        End Property
+        Inherits OneBasedList(Of Recipient)
 
         Public Function Add(Name As String) As Recipient
             Dim myRecipient As New Recipient(Name, OlMailRecipientType.olTo)
-            prvList.Add(myRecipient)
+            ItemList.Add(myRecipient)
             Return myRecipient
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return prvList.GetEnumerator
         End Function
     End Class
 
@@ -458,25 +421,13 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Attachments
-        Implements IEnumerable
-
-        Private prvList As New List(Of Attachment)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return prvList.Count
-            End Get
-        End Property
+        Inherits OneBasedList(Of Attachment)
 
         ''' <summary>Attaches a copy of the file at Source.</summary>
         Public Function Add(Source As String) As Attachment
             Dim myAttachment As New Attachment(Path.GetFileName(Source), File.ReadAllBytes(Source))
-            prvList.Add(myAttachment)
+            ItemList.Add(myAttachment)
             Return myAttachment
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return prvList.GetEnumerator
         End Function
     End Class
 
@@ -537,7 +488,14 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Selection
-        Friend ReadOnly Property ItemList As New List(Of Object)
+        Inherits OneBasedList(Of Object)
+    End Class
+
+    ''' <summary>The collections of Outlook's object model: Count, a one-based Item and For Each.</summary>
+    Public Class OneBasedList(Of T)
+        Implements IEnumerable
+
+        Friend ReadOnly Property ItemList As New List(Of T)
 
         Public ReadOnly Property Count As Integer
             Get
@@ -545,11 +503,15 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(Index As Object) As Object
+        Default Public ReadOnly Property Item(Index As Object) As T
             Get
                 Return ItemList(CInt(Index) - 1)
             End Get
         End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return ItemList.GetEnumerator
+        End Function
     End Class
 
     Public Class Inspector
