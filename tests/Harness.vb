@@ -22,6 +22,7 @@ Public Class Harness
     Public ReadOnly Host As New Host
     Public ReadOnly Boxes As New List(Of String)
     Private prvWatching As Boolean = True
+    Private prvWatcher As New Thread(AddressOf CloseBoxes) With {.IsBackground = True}
 
     Public Sub New(whatIni As String)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Root)
@@ -31,7 +32,7 @@ Public Class Harness
             myType.GetField("prvInstance", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
         Next
         GetType(ThisAddIn).GetField("_ThisAddIn", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
-        Call New Thread(AddressOf CloseBoxes) With {.IsBackground = True}.Start()
+        prvWatcher.Start()
         Host.Load(GetType(ThisAddIn).Assembly.Location)
     End Sub
 
@@ -101,5 +102,6 @@ Public Class Harness
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Quit()
         prvWatching = False
+        prvWatcher.Join()
     End Sub
 End Class

@@ -189,7 +189,12 @@ SAVE_PATH={root}/a
 
         Using myOutlook As New Harness(myIni)
             Dim myMail As MailItem = myOutlook.Receive("Results")
+            Dim myErrors As New StringWriter, myOldError As TextWriter = Console.Error
+            Console.SetError(myErrors)
             myOutlook.Host.Deliver(New ReportItem)
+            Console.SetError(myOldError)
+
+            Assert.Equal("", myErrors.ToString)
 
             Assert.Equal("Tournament", myMail.Categories)
             Assert.Equal("\\Mailbox\Inbox\Tournament", myOutlook.FolderPath(myMail))
