@@ -10,8 +10,9 @@ Imports OutlookHost
 ''' <summary>
 ''' Starts the add-in in the Outlook stand-in as Outlook does, with the INI written into a new config
 ''' folder first ({root} in it stands for a new folder of this test). The add-in's singletons start
-''' anew. Message boxes are closed as they show, and "title: text" of each is kept in Boxes.
-''' Dispose closes Outlook.
+''' anew. Message boxes are closed as they show, and "title: text" of each is kept in Boxes (Mono's
+''' message box keeps its text in msgbox_text).
+''' Dispose closes Outlook and deletes the test's folder.
 ''' </summary>
 Public Class Harness
     Implements IDisposable
@@ -103,5 +104,6 @@ Public Class Harness
         Host.Quit()
         prvWatching = False
         prvWatcher.Join()
+        Directory.Delete(Root, True)
     End Sub
 End Class

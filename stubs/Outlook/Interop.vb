@@ -20,7 +20,6 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Enum OlBodyFormat
         olFormatPlain = 1
         olFormatHTML = 2
-        olFormatRichText = 3
     End Enum
 
     Public Enum OlAddressEntryUserType
