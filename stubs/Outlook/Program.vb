@@ -66,10 +66,10 @@ Namespace OutlookHost
 
             If Not prvRibbonXML.ContainsKey(myId) Then
                 Dim myXML As String = Ribbon.GetCustomUI(myId)
+                Dim myOnLoad As XAttribute = If(String.IsNullOrEmpty(myXML), Nothing, XDocument.Parse(myXML).Root.Attribute("onLoad"))
+
                 prvRibbonXML(myId) = myXML
-                If Not String.IsNullOrEmpty(myXML) AndAlso XDocument.Parse(myXML).Root.Attribute("onLoad") IsNot Nothing Then
-                    Callback(XDocument.Parse(myXML).Root.Attribute("onLoad").Value, New RibbonUI)
-                End If
+                If myOnLoad IsNot Nothing Then Callback(myOnLoad.Value, New RibbonUI)
             End If
             Return prvRibbonXML(myId)
         End Function
