@@ -560,7 +560,6 @@ nextCat3:
             ' Only the first selected item is handled, even when several are selected.
             If oAp.ActiveExplorer.Selection.Count = 0 Then
                 LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Warning, procName, "Active explorer " + oAp.ActiveExplorer.Caption + " has no selected items")
-                MsgBox(My.Resources.strings.error_selected_item, vbCritical, My.Resources.strings.error_title)
                 Exit Sub
             End If
 

@@ -177,7 +177,7 @@ SENT_CATEGORY=Own
     End Sub
 
     <Fact>
-    Public Sub SaveButton_NothingSelectedOrNoSavePath_ShowsAnErrorAndChangesNothing()
+    Public Sub SaveButton_NothingSelectedWarnsNoSavePathShowsAnError_NothingChanged()
         Dim myIni As String = JobTests.Ini.Replace("SAVE_PATH={root}/tournament", "")
 
         Using myOutlook As New Harness(myIni)
@@ -187,8 +187,8 @@ SENT_CATEGORY=Own
             myOutlook.Host.SelectItem(1, False)
             myOutlook.Click("btnSave02")
 
+            Assert.Contains("has no selected items", myOutlook.Log)
             Assert.Equal({"Error: Save path is not defined for button Tournament!",
-                          "Error: Failed to save the selected item!",
                           "Error: Failed to save the mail to GALTAFEN!" & vbCrLf & "Reason: the button is missing from the configuration."}, myOutlook.Boxes)
             Assert.Equal("", myMail.Categories)
             Assert.Equal("\\Mailbox\Inbox", myOutlook.FolderPath(myMail))
