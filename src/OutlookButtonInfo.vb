@@ -159,16 +159,16 @@ Public Class OutlookButtonInfo
         End If
 
         ' Each configured slot yields a pair of buttons: a normal save and a "no attachments"
-        ' variant. Both share the label and the image callback. Ribbon control IDs must be
-        ' unique, so slot IDs must differ.
+        ' variant. Both share the label, escaped for XML, and the image callback. Ribbon control
+        ' IDs must be unique, so slot IDs must differ.
         myRes = "<button id=""btnSave" & myBtnIdStr & """" & vbNewLine
 
-        myRes = myRes & "     label=""" & prvLabel & """" & vbNewLine
+        myRes = myRes & "     label=""" & Security.SecurityElement.Escape(prvLabel) & """" & vbNewLine
         myRes = myRes & "     getImage=""GetImageBtn""" & vbNewLine
         myRes = myRes & "     onAction=""OnSaveClick"" />"
 
         myRes = myRes & "<button id=""btnSaveNoAttach" & myBtnIdStr & """" & vbNewLine
-        myRes = myRes & "     label=""" & prvLabel & " (no attachments)""" & vbNewLine
+        myRes = myRes & "     label=""" & Security.SecurityElement.Escape(prvLabel) & " (no attachments)""" & vbNewLine
         myRes = myRes & "     getImage=""GetImageBtn""" & vbNewLine
         myRes = myRes & "     onAction=""OnSaveClickNoAttachments"" />"
 
@@ -187,7 +187,7 @@ Public Class OutlookButtonInfo
         End If
 
         ' All tab buttons share OnSaveTabClick and differ only in their ID suffix.
-        myRes = "<button id=""btnSaveTab" & myBtnIdStr & """ getImage=""GetImageBtn"" label=""" & prvLabel & """ size=""large"" onAction=""OnSaveTabClick"" />"
+        myRes = "<button id=""btnSaveTab" & myBtnIdStr & """ getImage=""GetImageBtn"" label=""" & Security.SecurityElement.Escape(prvLabel) & """ size=""large"" onAction=""OnSaveTabClick"" />"
 
         Return myRes
     End Function

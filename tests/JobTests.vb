@@ -55,12 +55,15 @@ SOLMEVIA_OUTLOOK_FOLDER=Tournament
 
     <Fact>
     Public Sub J2_Ribbons_HoldTheConfiguredButtonsInEachWindow()
-        Using myOutlook As New Harness(Ini)
+        Using myOutlook As New Harness(Ini.Replace("LABEL=Tournament", "LABEL=Tournament & ""Cup"" <2>"))
             Dim myExplorer As String = myOutlook.Host.RibbonXML
+            Dim myLabel = Function(myId As String) XDocument.Parse(myExplorer).Descendants.First(Function(myElement) CStr(myElement.Attribute("id")) = myId).Attribute("label").Value
 
             Assert.Contains("<button id=""btnSave02""", myExplorer)
             Assert.Contains("<button id=""btnSaveNoAttach01""" & vbNewLine & "     label=""Club (no attachments)""", myExplorer)
             Assert.Contains("<button id=""btnSaveTab02""", myExplorer)
+            Assert.Equal("Tournament & ""Cup"" <2> (no attachments)", myLabel("btnSaveNoAttach02"))
+            Assert.Equal("Tournament & ""Cup"" <2>", myLabel("btnSaveTab02"))
             myOutlook.Receive("Read me")
             myOutlook.Host.SelectItem(1, True)
             Dim myRead As String = myOutlook.Host.RibbonXML
