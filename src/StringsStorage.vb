@@ -479,10 +479,12 @@ Public Class StringsStorage
 
             If IO.File.Exists(fullName) Then
                 Try
-                    Dim fs As New System.IO.FileStream(fullName, System.IO.FileMode.Open,
-                                          System.IO.FileAccess.Read)
-                    logoImage = System.Drawing.Image.FromStream(fs)
-                    fs.Close()
+                    ' The image is copied, because one read from a stream needs that stream for as
+                    ' long as it lives. The file is closed even when it fails to load.
+                    Using fs As New System.IO.FileStream(fullName, System.IO.FileMode.Open,
+                                          System.IO.FileAccess.Read), fileImage As System.Drawing.Image = System.Drawing.Image.FromStream(fs)
+                        logoImage = New System.Drawing.Bitmap(fileImage)
+                    End Using
                 Catch ex As Exception
                     LogsEngine.GetInstance().LogMessage(5,
                                                         "IMAGE",
