@@ -127,7 +127,7 @@ Public Class clsSMTPServer
         Try
             myAllFiles = IO.Directory.GetFiles(StringsStorage.GetInstance.GetSMTPPickupPath, "*.eml")
         Catch ex As Exception
-
+            myAllFiles = New String() {}
         End Try
 
         For Each myFileWalk In myAllFiles
@@ -227,8 +227,14 @@ Public Class clsSMTPServer
                     myAttachment = New Attachment(myPath & myFileOutlook)
 
                     ' The MAPI content ID is carried over so that "cid:" references in the
-                    ' HTML body still point at inline attachments.
-                    myContentId = CStr(myAtch.PropertyAccessor.GetProperty(PR_ATTACH_CONTENT_ID)).Trim
+                    ' HTML body still point at inline attachments. An ordinary attachment has
+                    ' none, and GetProperty throws for it.
+                    myContentId = ""
+                    Try
+                        myContentId = CStr(myAtch.PropertyAccessor.GetProperty(PR_ATTACH_CONTENT_ID)).Trim
+                    Catch ex As Exception
+
+                    End Try
                     myAttachment.ContentId = myContentId
 
                     myMail.Attachments.Add(myAttachment)
@@ -256,8 +262,9 @@ Public Class clsSMTPServer
 
         End Try
 
-        ' The Date header uses the creation time, not the received time.
-        myMail.Headers.Set("Date", whatEmail.CreationTime.ToString("dd MMM yyyy HH:mm:ss"))
+        ' The Date header uses the creation time, not the received time, in the RFC 1123 form that
+        ' mail readers expect: English names and the zone, such as "Thu, 05 Mar 2026 10:00:00 GMT".
+        myMail.Headers.Set("Date", whatEmail.CreationTime.ToUniversalTime.ToString("r"))
 
         Try
             ' Only writes the message into the pickup folder; no network connection is made.
@@ -265,6 +272,8 @@ Public Class clsSMTPServer
         Catch ex As Exception
             myEx = ex
         End Try
+        ' Closes the attachments' files, so that their folder can be removed.
+        myMail.Dispose()
 
         ' The attachment copies are no longer needed once Send has run, so the folder is
         ' removed whether or not Send succeeded.
@@ -350,6 +359,9 @@ Public Class clsSMTPServer
         Dim myExDist As Outlook.ExchangeDistributionList
         Dim myMember As Outlook.AddressEntry
         Dim myAddresses As List(Of String)
+
+        ' A draft's missing Sender or an unresolved recipient has no entry.
+        If whatEntry Is Nothing Then Return myRet
 
         If whatEntry.AddressEntryUserType = Outlook.OlAddressEntryUserType.olSmtpAddressEntry Then
             If whatEntry.Address Is Nothing Then

@@ -140,7 +140,8 @@ SENT_CATEGORY=Own
     Public Sub Eml_RecipientsListsHtmlBodyAndContentId()
         Using myOutlook As New Harness(JobTests.Ini)
             Dim myMail As New MailItem With {.Sent = True, .Sender = New AddressEntry(Harness.Sender), .SenderEmailAddress = Harness.Sender, .Subject = "News",
-                                             .ReceivedTime = Now, .BodyFormat = OlBodyFormat.olFormatHTML, .HTMLBody = "<p>Hello<img src=""cid:logo1""></p>", .Body = "Hello"}
+                                             .ReceivedTime = Now, .BodyFormat = OlBodyFormat.olFormatHTML, .HTMLBody = "<p>Hello<img src=""cid:logo1""></p>", .Body = "Hello",
+                                             .CreationTime = New Date(2026, 3, 5, 10, 0, 0, DateTimeKind.Utc)}
             Dim myList As New ExchangeDistributionList("/o=Club/cn=Team")
             myList.Members.Add(New AddressEntry("one@example.org"))
             myList.Members.Add(New ExchangeUser("/o=Club/cn=Two", "two@example.org"))
@@ -149,12 +150,20 @@ SENT_CATEGORY=Own
             myMail.Recipients.Add("Boss").Type = OlMailRecipientType.olCC
             myMail.Recipients(3).AddressEntry = New ExchangeUser("/o=Club/cn=Boss", "boss@example.org")
             myMail.Recipients.Add("hidden@example.org").Type = OlMailRecipientType.olBCC
+            myMail.Recipients.Add("Unresolved").AddressEntry = Nothing
             myMail.Attachments.Add(myOutlook.WriteFile("logo.png", "png")).PropertyAccessor.SetProperty(Attachment.PR_ATTACH_CONTENT_ID, "logo1")
             myOutlook.Host.Deliver(myMail)
+            Dim myCulture As Globalization.CultureInfo = Thread.CurrentThread.CurrentCulture
 
-            myOutlook.SelectAndClick("Inbox", 1, "btnSave01")
+            Try
+                Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                myOutlook.SelectAndClick("Inbox", 1, "btnSave01")
+            Finally
+                Thread.CurrentThread.CurrentCulture = myCulture
+            End Try
 
             Dim myEml As String = File.ReadAllText(Path.Combine(myOutlook.Root, "club", Assert.Single(myOutlook.Saved("club"))))
+            Assert.Contains(vbCrLf & "Date: Thu, 05 Mar 2026 10:00:00 GMT" & vbCrLf, myEml)
             Assert.Contains("To: to@example.org, one@example.org, two@example.org" & vbCrLf & "Cc: boss@example.org" & vbCrLf, myEml)
             Assert.DoesNotContain("hidden@example.org", myEml)
             Assert.Contains("text/html", myEml)

@@ -440,7 +440,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Friend Sub New(whatFileName As String, whatContent As Byte())
             FileName = whatFileName
             Content = whatContent
-            PropertyAccessor.SetProperty(PR_ATTACH_CONTENT_ID, "")
         End Sub
 
         Public Sub SaveAsFile(Path As String)
