@@ -629,9 +629,10 @@ nextCat3:
                     selMailItem.Categories = selMailItem.Categories & "," & prvCatSOLMEVIASend & "_" & whatBtnId.ToString.Trim
                 End If
                 selMailItem.Send()
-                ' The sent copy only appears in destFolder after Outlook finishes sending. So the
-                ' folder is queued here and the file is written by the delayed timer pass.
-                AddSaveNewFolder(destFolder)
+                ' The sent copy only appears in destFolder (else in Sent Items) after Outlook
+                ' finishes sending. So the folder is queued here and the file is written by the
+                ' delayed timer pass.
+                AddSaveNewFolder(If(destFolder, oAp.Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail)))
                 prvTimerNoAttach = whatWithNoAttach
                 prvSentTimer.Start()
                 Exit Sub
@@ -724,8 +725,8 @@ nextCat3:
         prvSentTimer.Stop()
         Dim foldersList() As String
         ' Snapshot and clear under one lock. ClearAllSaveNewFolder takes the same lock again,
-        ' which SyncLock allows on the same thread. Folders queued after this point wait for the
-        ' next pass.
+        ' which SyncLock allows on the same thread. Folders queued after this point, and folders
+        ' whose sent copy is not there yet, wait for the next pass.
         SyncLock prvObjBlock
             foldersList = prvSaveNewFolders.Values.ToArray
             ClearAllSaveNewFolder()
@@ -735,6 +736,7 @@ nextCat3:
             Dim saveFlt As MAPIFolder = oAp.GetNamespace("MAPI").GetFolderFromID(oneFolder)
             If saveFlt Is Nothing Then Continue For
             Dim fltItems As Items = saveFlt.Items
+            Dim isSaved As Boolean = False
             ' Newest-modified first, so freshly sent tagged mails come before older ones.
             fltItems.Sort("[LastModificationTime]", True)
 
@@ -768,6 +770,7 @@ nextCat3:
                         tempMail.Categories = tempMail.Categories.Replace("," + curCatName, "").Replace(curCatName, "")
                         tempMail.Save()
                         SaveEmailToFile(tempMail, btnInfo.SavePath, prvTimerNoAttach)
+                        isSaved = True
                     Else
                         ' Ends the folder scan at the first mail without the marker, so older
                         ' mails are never examined.
@@ -775,6 +778,12 @@ nextCat3:
                     End If
                 End If
             Next
+
+            ' Sending can take longer than the delay: the folder is queued again for another pass.
+            If isSaved = False Then
+                AddSaveNewFolder(saveFlt)
+                prvSentTimer.Start()
+            End If
         Next
     End Sub
 

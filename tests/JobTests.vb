@@ -169,16 +169,26 @@ SAVE_PATH={root}/a
 
     <Fact>
     Public Sub J7_SendAndFileADraft_SentCopyWrittenAfterTheDelay()
-        Using myOutlook As New Harness(Ini)
+        Using myOutlook As New Harness(Ini.Replace("SOLMEVIA_OUTLOOK_FOLDER=Tournament", ""))
             Dim myDraft As MailItem = myOutlook.Host.NewDraft("friend@example.net", "Invitation", "Come along")
 
             myOutlook.Click("btnSave01")
+            Dim myNoFolder As MailItem = myOutlook.Host.NewDraft("team@example.net", "Draw", "")
+            myOutlook.Click("btnSave02")
 
             Assert.True(myDraft.Sent)
             Assert.Equal("\\Mailbox\Inbox\Club", myOutlook.FolderPath(myDraft))
             Assert.Equal("Club sent,sent_by_solmevia_1", myDraft.Categories)
+            Assert.Equal("\\Mailbox\Sent Items", myOutlook.FolderPath(myNoFolder))
             Assert.Empty(myOutlook.Saved("club"))
+            ' Sending takes longer than the delay: the sent copy is not in its folder at the first pass.
+            Dim myClub As MAPIFolder = myDraft.Parent
+            myDraft.Move(myOutlook.Host.Application.Session.GetDefaultFolder(OlDefaultFolders.olFolderDrafts))
             Thread.Sleep(12000)
+            Assert.Empty(myOutlook.Saved("club"))
+            Assert.StartsWith("Draw [team@example.net %28", Assert.Single(myOutlook.Saved("tournament")))
+            myDraft.Move(myClub)
+            Thread.Sleep(11000)
             Assert.Equal("Club sent", myDraft.Categories)
             Dim myFile As String = Assert.Single(myOutlook.Saved("club"))
             Assert.StartsWith("Invitation [friend@example.net %28", myFile)

@@ -112,6 +112,10 @@ Namespace Microsoft.Office.Interop.Outlook
             Return prvStore.GetRootFolder.AllFolders.FirstOrDefault(Function(myFolder) myFolder.EntryID = EntryIDFolder)
         End Function
 
+        Public Function GetDefaultFolder(FolderType As OlDefaultFolders) As MAPIFolder
+            Return prvStore.GetDefaultFolder(FolderType)
+        End Function
+
         Public Function GetItemFromID(EntryIDItem As String) As Object
             For Each myFolder As MAPIFolder In prvStore.GetRootFolder.AllFolders
                 For Each myItem As Object In myFolder.ItemList
