@@ -86,9 +86,9 @@ Public Class clsInspector
         End If
 
         Dim curFolder As MAPIFolder = whatEmail.Parent
-        ' When the folder shown in the explorer differs from the mail's parent, the shown folder
-        ' wins. Its store then decides which Inbox is used.
-        If oAp.ActiveExplorer IsNot Nothing Then
+        ' For a draft, when the folder shown in the explorer differs from the draft's parent, the
+        ' shown folder wins. Its store then decides which Inbox is used. Other mail keeps its parent.
+        If oAp.ActiveExplorer IsNot Nothing AndAlso whatEmail.Sent = False Then
             If oAp.ActiveExplorer.CurrentFolder.FullFolderPath.CompareTo(curFolder.FullFolderPath) <> 0 Then
                 curFolder = oAp.ActiveExplorer.CurrentFolder
             End If
@@ -131,8 +131,8 @@ Public Class clsInspector
 
                 If err IsNot Nothing Then
                     LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Warning, "ENGINE", "Checking GALTAFEN folder for moving email failed. Could not create GALTAFEN folder in Inbox (" + solmeviaInboxFolder.FullFolderPath + "\" + whatBtn.SOLMEVIAFolderName.Trim + "). Reason: " + err.Message)
-                    ' Callers invoke this before their Try block, so this exception goes past
-                    ' them. Any category they saved earlier stays saved.
+                    ' SaveButton invokes this before its Try block, so this exception goes past
+                    ' it; SaveEmail logs it. Any category saved earlier stays saved.
                     Throw New System.Exception("Cannot create GALTAFEN MAPI Folder!" + vbCrLf + "Reason: " + err.Message)
                 End If
             End If
@@ -179,6 +179,8 @@ nextCat:
         CatCount = ns.Categories.Count
         Dim btns() As OutlookButtonInfo = StringsStorage.GetInstance.GetButtonsInfo.GetElementsWithButtons
         For Each oneButton As OutlookButtonInfo In btns
+            ' Re-read because the previous button may just have added its sent category.
+            CatCount = ns.Categories.Count
             For I As Integer = 1 To CatCount
                 If oneButton.Category.Length = 0 Then
                     LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Diagnostic, "ENGINE", "Category " & oneButton.GetButtonId.ToString & " not set")
@@ -472,8 +474,9 @@ nextCat3:
             isCatChanged = False
         End If
         Dim isFromSOLMEVIAFolder As Boolean
-        Dim destFolder As MAPIFolder = CheckFolderToSave(whatInfo, whatEmail, isFromSOLMEVIAFolder)
+        Dim destFolder As MAPIFolder = Nothing
         Try
+            destFolder = CheckFolderToSave(whatInfo, whatEmail, isFromSOLMEVIAFolder)
             If whatEmail.Sent = False Then
                 LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Diagnostic, "NewMail", "Saving not sent email.")
                 ' The sent copy goes to the subfolder instead of Sent Items.
@@ -490,7 +493,7 @@ nextCat3:
             End If
 
             If destFolder IsNot Nothing AndAlso isFromSOLMEVIAFolder = False Then
-                whatEmail.Move(destFolder)
+                whatEmail = whatEmail.Move(destFolder)
             End If
 
         Catch ex As System.Exception
@@ -640,7 +643,7 @@ nextCat3:
 
             If destFolder IsNot Nothing AndAlso isFromSOLMEVIAFolder = False Then
                 LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Diagnostic, procName, "Moving email to SOLMEVIA folder: " + destFolder.FullFolderPath)
-                selMailItem.Move(destFolder)
+                selMailItem = selMailItem.Move(destFolder)
             Else
                 LogsEngine.GetInstance.LogMessage(LogsEngine.ELogLevel.Diagnostic, procName, "Email not to be moved to SOLMEVIA folder")
             End If

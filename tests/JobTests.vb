@@ -213,6 +213,8 @@ SAVE_PATH={root}/a
             Assert.Equal("\\Mailbox\Inbox\Tournament", myOutlook.FolderPath(myMail))
             Assert.Equal({FileName(myMail, ".eml")}, myOutlook.Saved("tournament"))
             Assert.Empty(myOutlook.Saved("club"))
+            myOutlook.Host.ChangeFolder("Inbox\Tournament")
+            Assert.Equal("\\Mailbox\Inbox\Tournament", myOutlook.FolderPath(myOutlook.Receive("While it is shown")))
         End Using
     End Sub
 

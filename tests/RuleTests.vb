@@ -89,7 +89,7 @@ SAVE_PATH={root}/eleven
     <Fact>
     Public Sub Categories_NeverAddedTwice()
         Dim myIni As String = "[CONFIG]
-MAX_BUTTONS=2
+MAX_BUTTONS=3
 [BUTTON1]
 CLUB_ID=1
 SAVE_PATH={root}/one
@@ -101,6 +101,10 @@ CLUB_ID=2
 SAVE_PATH={root}/two
 CATEGORY=shared
 SENT_CATEGORY=Own
+[BUTTON3]
+CLUB_ID=3
+SAVE_PATH={root}/two
+CATEGORY=own
 "
         Using myOutlook As New Harness(myIni)
             Dim myMail As MailItem = myOutlook.Receive("Twice")
