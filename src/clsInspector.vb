@@ -175,11 +175,10 @@ Public Class clsInspector
 
 nextCat:
 
-        ' Re-read because the marker may just have been added.
-        CatCount = ns.Categories.Count
         Dim btns() As OutlookButtonInfo = StringsStorage.GetInstance.GetButtonsInfo.GetElementsWithButtons
         For Each oneButton As OutlookButtonInfo In btns
-            ' Re-read because the previous button may just have added its sent category.
+            ' Re-read because the marker, or the previous button's sent category, may just have
+            ' been added.
             CatCount = ns.Categories.Count
             For I As Integer = 1 To CatCount
                 If oneButton.Category.Length = 0 Then
