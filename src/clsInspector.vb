@@ -255,10 +255,7 @@ nextCat3:
     ''' from its Asc value. Example: "a b/c:d" gives "a b%2Fc%3Ad".
     ''' </summary>
     Public Function URLEncode(ByVal StringVal As String, ByVal SpaceAsPlus As Boolean) As String
-        Dim StringLen As Integer
-
-        Dim StringLen1 As Integer = Len(StringVal)
-        StringLen = StringLen1
+        Dim StringLen As Integer = Len(StringVal)
 
         If StringLen = 0 Then
             Return ""
