@@ -747,10 +747,10 @@ nextCat3:
                     If catPos >= 0 Then
                         ' Cuts out only the marker entry. Example: "Work,sent_by_solmevia_3,X"
                         ' yields "sent_by_solmevia_3".
-                        Dim catBDeimit As Integer = tempMail.Categories.IndexOf(",", catPos + 1)
+                        Dim catDelimit As Integer = tempMail.Categories.IndexOf(",", catPos + 1)
                         Dim curCatName As String
-                        If catBDeimit >= 0 Then
-                            curCatName = tempMail.Categories.Substring(catPos, catBDeimit - catPos)
+                        If catDelimit >= 0 Then
+                            curCatName = tempMail.Categories.Substring(catPos, catDelimit - catPos)
                         Else
                             curCatName = tempMail.Categories.Substring(catPos)
                         End If
