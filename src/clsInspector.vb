@@ -335,7 +335,7 @@ nextCat3:
         End If
 
         If Email.Length > 50 Then Email = Email.Substring(0, 50).Trim
-        Dim ReceivedTime As String = "(" & dateTo8601Auto(whatEmail.ReceivedTime) & ")"
+        Dim ReceivedTime As String = "(" & dateToFileNameText(whatEmail.ReceivedTime) & ")"
 
         Dim Subject As String
         If whatEmail.Subject Is Nothing Then
@@ -374,7 +374,7 @@ nextCat3:
     ''' <summary>
     ''' Day first, 12-hour clock without AM/PM. Example: 14:05:09 renders as 02:05:09.
     ''' </summary>
-    Private Function dateTo8601Auto(whatDate As Date) As String
+    Private Function dateToFileNameText(whatDate As Date) As String
         Dim strTemp As String
         strTemp = Format(whatDate, "dd.MM.yyyy hh:mm:ss")
 
