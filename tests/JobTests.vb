@@ -32,7 +32,7 @@ SOLMEVIA_OUTLOOK_FOLDER=Tournament
     End Function
 
     <Fact>
-    Public Sub J1_StartUp_StartsLogCreatesSavePathsAndAddsEachCategoryOnce()
+    Public Sub StartUp_StartsLogCreatesSavePathsAndAddsEachCategoryOnce()
         Using myOutlook As New Harness(Ini)
             Assert.Contains("Starting addin", myOutlook.Log)
             Assert.True(Directory.Exists(myOutlook.Root & "/club"))
@@ -43,7 +43,7 @@ SOLMEVIA_OUTLOOK_FOLDER=Tournament
     End Sub
 
     <Fact>
-    Public Sub J1_StartUp_WithoutIni_ShowsTheExpectedPathAndOutlookGoesOn()
+    Public Sub StartUp_WithoutIni_ShowsTheExpectedPathAndOutlookGoesOn()
         Using myOutlook As New Harness(Nothing)
             Dim myBox As String = Assert.Single(myOutlook.Boxes)
 
@@ -54,7 +54,7 @@ SOLMEVIA_OUTLOOK_FOLDER=Tournament
     End Sub
 
     <Fact>
-    Public Sub J2_Ribbons_HoldTheConfiguredButtonsInEachWindow()
+    Public Sub Ribbons_HoldTheConfiguredButtonsInEachWindow()
         Using myOutlook As New Harness(Ini.Replace("LABEL=Tournament", "LABEL=Tournament & ""Cup"" <2>"))
             Dim myExplorer As String = myOutlook.Host.RibbonXML
             Dim myLabel = Function(myId As String) XDocument.Parse(myExplorer).Descendants.First(Function(myElement) CStr(myElement.Attribute("id")) = myId).Attribute("label").Value
@@ -81,7 +81,7 @@ SOLMEVIA_OUTLOOK_FOLDER=Tournament
     End Sub
 
     <Fact>
-    Public Sub J3_ButtonImages_ColourNameFileMissingFileOrDefaultName()
+    Public Sub ButtonImages_ColourNameFileMissingFileOrDefaultName()
         Dim myIni As String = "[CONFIG]
 MAX_BUTTONS=4
 [BUTTON1]
@@ -115,7 +115,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J4_FileAMail_CategoryInboxSubfolderAndEml()
+    Public Sub FileAMail_CategoryInboxSubfolderAndEml()
         Using myOutlook As New Harness(Ini)
             Dim myMail As MailItem = myOutlook.Receive("Minutes 1/2", myOutlook.WriteFile("agenda.txt", "Agenda"))
 
@@ -135,7 +135,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J5_WithoutAttachments_EmlLeavesThemOut()
+    Public Sub WithoutAttachments_EmlLeavesThemOut()
         Using myOutlook As New Harness(Ini)
             Dim myMail As MailItem = myOutlook.Receive("Minutes", myOutlook.WriteFile("agenda.txt", "Agenda"))
 
@@ -150,7 +150,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J6_TabButtons_FileFromTheMainAndTheReadWindow()
+    Public Sub TabButtons_FileFromTheMainAndTheReadWindow()
         Using myOutlook As New Harness(Ini)
             Dim myFirst As MailItem = myOutlook.Receive("First")
             Dim mySecond As MailItem = myOutlook.Receive("Second")
@@ -168,7 +168,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J7_SendAndFileADraft_SentCopyWrittenAfterTheDelay()
+    Public Sub SendAndFileADraft_SentCopyWrittenAfterTheDelay()
         Using myOutlook As New Harness(Ini.Replace("SOLMEVIA_OUTLOOK_FOLDER=Tournament", ""))
             Dim myDraft As MailItem = myOutlook.Host.NewDraft("friend@example.net", "Invitation", "Come along")
 
@@ -197,7 +197,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J8_NewMail_FiledThroughTheHighestFlaggedButton_OtherItemsSkipped()
+    Public Sub NewMail_FiledThroughTheHighestFlaggedButton_OtherItemsSkipped()
         Dim myIni As String = Ini.Replace("SOLMEVIA_OUTLOOK_FOLDER=", "SAVE_NEW_MAILS_TO_SOLMEVIA=1" & vbLf & "SOLMEVIA_OUTLOOK_FOLDER=")
 
         Using myOutlook As New Harness(myIni)
@@ -219,7 +219,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J9_SaveAsMsg_OutlookFormatWithACounterWhenTheNameIsTaken()
+    Public Sub SaveAsMsg_OutlookFormatWithACounterWhenTheNameIsTaken()
         Using myOutlook As New Harness(Ini.Replace("MAX_BUTTONS=3", "MAX_BUTTONS=3" & vbLf & "SAVE_AS_MSG=1"))
             Dim myMail As MailItem = myOutlook.Receive("Report", myOutlook.WriteFile("table.csv", "a;b"))
 
@@ -234,7 +234,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J10_Log_TabSeparatedLinesUpToTheConfiguredLevel()
+    Public Sub Log_TabSeparatedLinesUpToTheConfiguredLevel()
         Using myOutlook As New Harness(Ini.Replace("LOGS_LEVEL=6", "LOGS_LEVEL=4"))
             myOutlook.Receive("Anything")
             myOutlook.SelectAndClick("Inbox", 1, "btnSave01")
@@ -251,7 +251,7 @@ SAVE_PATH={root}/a
     End Sub
 
     <Fact>
-    Public Sub J11_Shutdown_LogsStoppingAndClosesTheLog()
+    Public Sub Shutdown_LogsStoppingAndClosesTheLog()
         Using myOutlook As New Harness(Ini)
             myOutlook.Host.Quit()
             Dim myLog As String = myOutlook.Log
